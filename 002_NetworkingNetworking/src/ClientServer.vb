@@ -82,9 +82,9 @@ Public Class Client
     ''' <remarks></remarks>
     Private Sub HandleError(ByVal ex As Exception)
         RaiseEvent ErrorEncountered(ex)
-        ' The event is raised first, and the flag is cleared only if the socket reports it is
-        ' disconnected.
-        If objClient.Connected = False Then
+        ' The event is raised first, and the flag is cleared only if there is no socket or it
+        ' reports it is disconnected.
+        If objClient Is Nothing OrElse objClient.Connected = False Then
             bConnected = False
         End If
     End Sub
@@ -102,6 +102,11 @@ Public Class Client
             ' because no splitting is done on this side.
             szData = System.Text.Encoding.UTF8.GetString(byReadBuffer, 0, intBytesRead)
             RaiseEvent dataReceived(szData)
+        Else
+            ' A read of 0 bytes means that the server has closed its end: reading stops.
+            objClient.Close()
+            bConnected = False
+            Exit Sub
         End If
         Try
             objClient.GetStream().BeginRead(byReadBuffer, 0, BYTES_TO_READ, AddressOf doRead, Nothing)
@@ -185,8 +190,11 @@ Public Class ConnectedClient
                 If intReceived > 0 Then
                     Dim szData As String
 
-                    szData = System.Text.Encoding.UTF8.GetString(byReadBuff, 0, intReceived)
-                    ' The chunk text before the first delimiter completes the buffered message.
+                    ' The buffered text goes before the chunk, so that a delimiter split between
+                    ' two reads is still found.
+                    szData = sbMessage.ToString() & System.Text.Encoding.UTF8.GetString(byReadBuff, 0, intReceived)
+                    sbMessage = New System.Text.StringBuilder()
+                    ' The text before the first delimiter is the first whole message.
                     ' Inner parts are raised as whole messages, and the last part, which may be
                     ' empty, is kept as the start of the next message.
                     If szData.IndexOf(MESSAGE_DELIMITER) > -1 Then
@@ -212,6 +220,9 @@ Public Class ConnectedClient
 
                         sbMessage.Append(szData)
                     End If
+                Else
+                    ' A read of 0 bytes means that the client has closed its end.
+                    Exit While
                 End If
             Catch ex As Exception
                 RaiseEvent ErrorEncountered(ex)
@@ -238,5 +249,126 @@ Public Class ConnectedClient
 
     Private Sub ConnectedClient_dataReceived(ByVal sender As ConnectedClient, ByVal message As String) Handles Me.dataReceived
 
+    End Sub
+End Class
+
+Public Class Server
+    Private objListener As System.Net.Sockets.TcpListener
+    Private listenThread As System.Threading.Thread
+    Private mClients As New List(Of ConnectedClient)
+    Private mStopImages As Boolean = False
+    Public Event ErrorEncountered(ByVal Ex As Exception)
+
+    Public Enum Commands
+        sendimage
+        sendbackgroundimage
+    End Enum
+
+    ''' <summary>
+    '''     Starts listening on port 23 of every address, the port that Client.connect hardwires.
+    ''' </summary>
+    Public Sub New()
+        MyBase.New()
+        objListener = New System.Net.Sockets.TcpListener(System.Net.IPAddress.Any, 23)
+        objListener.Start()
+        ' A background thread does not keep the process alive after the window closes.
+        listenThread = New System.Threading.Thread(AddressOf doListen)
+        listenThread.IsBackground = True
+        listenThread.Start()
+    End Sub
+
+    ''' <summary>
+    '''     A copy of the connected clients, so that it can be read while clients come and go.
+    ''' </summary>
+    Public ReadOnly Property clients() As List(Of ConnectedClient)
+        Get
+            SyncLock mClients
+                Return New List(Of ConnectedClient)(mClients)
+            End SyncLock
+        End Get
+    End Property
+
+    ''' <summary>
+    '''     While True, background images that reach the edge of a screen are not passed on.
+    ''' </summary>
+    Public Property StopImages() As Boolean
+        Set(ByVal value As Boolean)
+            mStopImages = value
+        End Set
+        Get
+            Return mStopImages
+        End Get
+    End Property
+
+    Private Sub doListen()
+        While (True)
+            Try
+                Dim client As New ConnectedClient(objListener.AcceptTcpClient())
+                AddHandler client.dataReceived, AddressOf messageReceived
+                AddHandler client.ErrorEncountered, AddressOf HandleError
+                SyncLock mClients
+                    mClients.Add(client)
+                End SyncLock
+            Catch ex As Exception
+                HandleError(ex)
+            End Try
+        End While
+    End Sub
+
+    Private Sub HandleError(ByVal ex As Exception)
+        RaiseEvent ErrorEncountered(ex)
+    End Sub
+
+    Private Sub messageReceived(ByVal sender As ConnectedClient, ByVal message As String)
+        Try
+            ' A message can begin with the line feed that ended the one before it.
+            Dim Params() As String = message.Trim.Split("|"c)
+            Select Case Params(0)
+                Case "CONNECT"
+                    sender.ClientNumber = Params(1)
+                Case "DISCONNECT"
+                    SyncLock mClients
+                        mClients.Remove(sender)
+                    End SyncLock
+                Case "IMAGEENDED"
+                    SyncLock mClients
+                        sender.ImageCount -= 1
+                    End SyncLock
+                    mStopImages = False
+                Case "BACKGROUNDIMAGEFINAL"
+                    SyncLock mClients
+                        sender.ImageCount -= 1
+                    End SyncLock
+                Case "BACKGROUNDIMAGEENDED"
+                    ' The image goes on to the next client, if there is one.
+                    If Not mStopImages Then
+                        SendCommand(sender.ClientNumber + 1, Commands.sendbackgroundimage, Params(1))
+                    End If
+            End Select
+        Catch ex As Exception
+            HandleError(ex)
+        End Try
+    End Sub
+
+    ''' <summary>
+    '''     Sends an image to the client with that number, then tells it to display one.
+    ''' </summary>
+    Public Sub SendCommand(ByVal ClientNumber As Integer, ByVal Command As Commands, ByVal Data As String)
+        Try
+            Dim target As ConnectedClient = Nothing
+            SyncLock mClients
+                target = mClients.Find(Function(c) c.ClientNumber = ClientNumber)
+                If target Is Nothing Then Exit Sub
+                target.ImageCount += 1
+            End SyncLock
+            If Command = Commands.sendimage Then
+                target.SendMessage("IMAGE|" & Data & vbNewLine)
+            Else
+                target.SendMessage("BACKGROUNDIMAGE|" & Data & vbNewLine)
+            End If
+            target.SendMessage("DISPLAYIMAGE|" & vbNewLine)
+        Catch ex As Exception
+            HandleError(ex)
+        End Try
     End Sub
 End Class
