@@ -127,9 +127,14 @@ Class MainWindow
                         ' BackgroundDelay milliseconds.
                         System.Threading.Thread.Sleep(My.Settings.BackgroundDelay)  'Pauses the application, allowing the network to empty its queue
                     End If
-                    Dim pathToSend As String = FileQ.Dequeue
+                    Dim pathToSend As String = FileQ.Peek
+                    Dim imageToSend As String = ConvertImageFiletoString(pathToSend)
+                    ' A file that is still being written or is locked can't be read yet: it stays
+                    ' queued and is tried again on the next tick.
+                    If imageToSend Is Nothing AndAlso IO.File.Exists(pathToSend) Then Exit Sub
+                    FileQ.Dequeue()
                     Label2.Content = pathToSend
-                    Srv.SendCommand(1, Server.Commands.sendimage, ConvertImageFiletoString(pathToSend)) 'Send the image
+                    Srv.SendCommand(1, Server.Commands.sendimage, imageToSend) 'Send the image
                     ' Clearing the stock queue makes the next stock rotation start again from a
                     ' fresh directory listing.
                     BackupQ.Clear()

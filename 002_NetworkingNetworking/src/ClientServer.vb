@@ -200,7 +200,7 @@ Public Class ConnectedClient
                     If szData.IndexOf(MESSAGE_DELIMITER) > -1 Then
                         Dim arMsgParts() As String
 
-                        arMsgParts = szData.Split(MESSAGE_DELIMITER)
+                        arMsgParts = szData.Split(New String() {MESSAGE_DELIMITER}, StringSplitOptions.None)
                         sbMessage.Append(arMsgParts(0))
                         RaiseEvent dataReceived(Me, sbMessage.ToString())
                         sbMessage = New System.Text.StringBuilder()
@@ -321,8 +321,7 @@ Public Class Server
 
     Private Sub messageReceived(ByVal sender As ConnectedClient, ByVal message As String)
         Try
-            ' A message can begin with the line feed that ended the one before it.
-            Dim Params() As String = message.Trim.Split("|"c)
+            Dim Params() As String = message.Split("|"c)
             Select Case Params(0)
                 Case "CONNECT"
                     sender.ClientNumber = Params(1)

@@ -49,8 +49,7 @@ Partial Public Class Snowflake
                     ' Ends only once the whole control is above the screen. With Height 50, the
                     ' top must reach -50.
                     If cY + Me.Height <= 0 Then
-                        ' Set first so that later frames do nothing. If File.Delete throws, the
-                        ' handler stays attached and this flag keeps it idle.
+                        ' Set first so that later frames do nothing.
                         Ended = True
                         Me.MyImage = Nothing
                         ' Recorded before BottomReached so handlers can read StopTime. ImageData
@@ -59,9 +58,9 @@ Partial Public Class Snowflake
                         RaiseEvent BottomReached(Me)
                         _Image = Nothing
                         Try
+                            RemoveHandler CompositionTarget.Rendering, AddressOf Animate
                             File.Delete(_f)
 
-                            RemoveHandler CompositionTarget.Rendering, AddressOf Animate
                             GC.Collect()
                         Catch ex As Exception
                             RaiseEvent ErrorEncountered(ex)
@@ -87,9 +86,9 @@ Partial Public Class Snowflake
                         RaiseEvent BottomReached(Me)
                         _Image = Nothing
                         Try
+                            RemoveHandler CompositionTarget.Rendering, AddressOf Animate
                             File.Delete(_f)
 
-                            RemoveHandler CompositionTarget.Rendering, AddressOf Animate
                             GC.Collect()
                         Catch ex As Exception
                             RaiseEvent ErrorEncountered(ex)
@@ -142,6 +141,8 @@ Partial Public Class Snowflake
             MyRotate.CenterY = MyImage.Width / 2
         Catch ex As Exception
             RaiseEvent ErrorEncountered(ex)
+            ' The constructor calls this before any handler can be attached, so the error goes on.
+            Throw
         End Try
 
 
@@ -182,6 +183,8 @@ Partial Public Class Snowflake
             End If
         Catch ex As Exception
             RaiseEvent ErrorEncountered(ex)
+            ' No handler can be attached yet, so the error goes to the caller of New.
+            Throw
         End Try
 
     End Sub

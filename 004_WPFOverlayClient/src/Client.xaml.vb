@@ -67,16 +67,13 @@ Public Partial Class MainWindow
             AddHandler CommandProcessor.Elapsed, AddressOf TimerTick
             ' Interval is in milliseconds.
             CommandProcessor.Interval = 5
-            CommandProcessor.Start()
 
             AddHandler Cl.ErrorEncountered, AddressOf ErrorHandle
             AddHandler Cl.dataReceived, AddressOf IncomingData
-            ' This loop runs on the UI thread and sleeps 3 s between attempts. Dispatches queued
-            ' by the timer cannot run until a connection is made.
-            Do Until Cl.isConnected
-                Cl.connect(My.Settings.ServerIPAddress, My.Settings.ClientNumber)
-                Threading.Thread.Sleep(3000)
-            Loop
+            ' One attempt is made here, before the timer starts, so no dispatches queue up behind
+            ' it. Until a connection is made, ProcessCommands tries again on each tick.
+            Cl.connect(My.Settings.ServerIPAddress, My.Settings.ClientNumber)
+            CommandProcessor.Start()
         Catch ex As Exception
             ErrorHandle(ex)
         End Try
@@ -274,7 +271,7 @@ Public Partial Class MainWindow
                 Return False
             End If
             Dim _BinaryData As Byte() = Convert.FromBase64String(ImageData)
-            Dim fileStream As New System.IO.FileStream(FilePath, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
+            Dim fileStream As New System.IO.FileStream(FilePath, System.IO.FileMode.Create, System.IO.FileAccess.Write)
 
             Dim binaryWriter As New System.IO.BinaryWriter(fileStream)
 
