@@ -76,7 +76,6 @@ Class MainWindow
 
     Private Function ConvertImageFiletoString(ByVal ImageFilePath As String) As String 'Takes an image file and converts it to a base64 string
         Dim AsByteArray() As Byte = Nothing
-        Dim AsBase64String As String
         ' Returns Nothing for an empty path or any read failure, including files over
         ' Int32.MaxValue bytes. Base64 grows the data by a third, so a 300 KB image becomes a 400
         ' KB string.
@@ -98,8 +97,7 @@ Class MainWindow
                 fs.Dispose()
                 br.Close()
 
-                AsBase64String = Convert.ToBase64String(AsByteArray)
-                Return AsBase64String
+                Return Convert.ToBase64String(AsByteArray)
 
             Catch ex As Exception
                 ErrorHandle(ex)

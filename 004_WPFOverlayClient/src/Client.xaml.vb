@@ -156,20 +156,17 @@ Public Partial Class MainWindow
                         ' from the Catch block is also skipped here.
                         If filename <> String.Empty Then BackupQ.Enqueue(filename)
                     Case NetworkCommand.CommandType.DISPLAYIMAGE
-                        Dim sf As SnowFlake.Snowflakes.Snowflake = Nothing
                         If FileQ.Count > 0 Then
                             Dim filename As String = FileQ.Dequeue
                             ' Rotate marks a main image (True) or a background image (False).
                             ' SF_BottomReached and SF_TipReached use it to choose the reply.
-                            sf = BuildSnowFlake(filename, True)
-                            AddSnowFlakeToForm(sf)
+                            AddSnowFlakeToForm(BuildSnowFlake(filename, True))
                             ' Showing a main image discards every pending background file.
                             ' Background files are shown only while no main image is waiting.
                             BackupQ.Clear()
                         ElseIf BackupQ.Count > 0 Then
                             Dim filename As String = BackupQ.Dequeue
-                            sf = BuildSnowFlake(filename, False)
-                            AddSnowFlakeToForm(sf)
+                            AddSnowFlakeToForm(BuildSnowFlake(filename, False))
                         End If
 
                     Case NetworkCommand.CommandType.IMAGE
@@ -187,8 +184,7 @@ Public Partial Class MainWindow
 
     Public Function BuildSnowFlake(ByVal File As String, ByVal Rotate As Boolean) As SnowFlake.Snowflakes.Snowflake
         Try
-            Dim sf As New SnowFlake.Snowflakes.Snowflake(File, My.Settings.FallSpeed, My.Settings.RotateSpeed, My.Settings.ReverseFloat, Rotate)
-            Return sf
+            Return New SnowFlake.Snowflakes.Snowflake(File, My.Settings.FallSpeed, My.Settings.RotateSpeed, My.Settings.ReverseFloat, Rotate)
         Catch ex As Exception
             ErrorHandle(ex)
             Return Nothing
